@@ -1,0 +1,37 @@
+''' <summary>
+''' Stand-in for the outside Aes128E library that the controller protocol uses: AES-128 in ECB mode
+''' over 16-byte blocks through the framework's Aes class. Encryption pads the input with zeros to a
+''' whole number of blocks; decryption keeps that padding. The key is this stand-in's own.
+''' </summary>
+Public Class Aes128E
+    Private Shared ReadOnly Clave As Byte() = System.Text.Encoding.ASCII.GetBytes("DordeVan-AES-128")
+
+    Public Function Encriptar(ByVal Datos As Byte()) As Byte()
+        Using Cifrado As Aes = Crear()
+            Dim Entrada As Byte() = Bloques(Datos)
+            Return Cifrado.CreateEncryptor().TransformFinalBlock(Entrada, 0, Entrada.Length)
+        End Using
+    End Function
+
+    Public Function Desencriptar(ByVal Datos As Byte()) As Byte()
+        Using Cifrado As Aes = Crear()
+            Dim Entrada As Byte() = Bloques(Datos)
+            Return Cifrado.CreateDecryptor().TransformFinalBlock(Entrada, 0, Entrada.Length)
+        End Using
+    End Function
+
+    Private Shared Function Crear() As Aes
+        Dim Cifrado As Aes = Aes.Create()
+        Cifrado.Mode = CipherMode.ECB
+        Cifrado.Padding = PaddingMode.None
+        Cifrado.Key = Clave
+        Return Cifrado
+    End Function
+
+    ''' <summary>The data, zero-padded to a multiple of 16 bytes.</summary>
+    Private Shared Function Bloques(ByVal Datos As Byte()) As Byte()
+        Dim Relleno As Byte() = New Byte(((Datos.Length + 15) \ 16) * 16 - 1) {}
+        Array.Copy(Datos, Relleno, Datos.Length)
+        Return Relleno
+    End Function
+End Class
