@@ -4,7 +4,7 @@ Imports System.Reflection
 ''' What a test of the module or the dialogs runs in: a folder of its own as the current folder
 ''' (the dialogs keep their INI files there), the controller stand-in on a free port of 127.0.0.1
 ''' with its image in that folder, and a timer that answers each message box with Yes or OK and
-''' keeps its text. The timer ticks every millisecond: under Mono, each DoEvents of the dialogs can
+''' keeps its text, and answers each file dialog with the name in Archivo and keeps its kind. The timer ticks every millisecond: under Mono, each DoEvents of the dialogs can
 ''' wait for the next tick.
 ''' </summary>
 Friend Class Banco
@@ -14,6 +14,8 @@ Friend Class Banco
     Public ReadOnly Puerto As Integer
     Public ReadOnly Imagen As String = Path.Combine(Carpeta, "controller.img")
     Public ReadOnly Mensajes As New List(Of String)
+    Public ReadOnly Dialogos As New List(Of String)
+    Public Archivo As String
     Private ReadOnly Anterior As String = Environment.CurrentDirectory
     Private Controlador As Process
     Private WithEvents Reloj As New Timer() With {.Interval = 1}
@@ -21,6 +23,8 @@ Friend Class Banco
     Public Sub New()
         Directory.CreateDirectory(Carpeta)
         Environment.CurrentDirectory = Carpeta
+        ' Mono's file dialogs open on the desktop folder and refuse a name while it is missing.
+        Environment.SetEnvironmentVariable("XDG_DESKTOP_DIR", Carpeta)
         Dim Libre As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
         Libre.Start()
         Puerto = CType(Libre.LocalEndpoint, Net.IPEndPoint).Port
@@ -69,6 +73,12 @@ Friend Class Banco
         For Each Caja As Form In Application.OpenForms.OfType(Of Form)().Where(Function(F) F.GetType().Name = "MessageBoxForm").ToList()
             Mensajes.Add(CStr(Caja.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Caja)))
             Caja.DialogResult = DialogResult.Yes
+        Next
+        For Each Caja As Form In Application.OpenForms.OfType(Of Form)().Where(Function(F) F.GetType().Name = "DialogForm" AndAlso F.Visible).ToList()
+            Dim Dialogo As FileDialog = CType(Caja.GetType().GetField("owner", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Caja), FileDialog)
+            Dialogos.Add(Dialogo.GetType().Name)
+            CType(GetType(FileDialog).GetField("fileNameComboBox", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Dialogo), ComboBox).Text = Archivo
+            CType(GetType(FileDialog).GetField("openSaveButton", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Dialogo), Button).PerformClick()
         Next
     End Sub
 

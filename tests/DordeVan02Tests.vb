@@ -41,6 +41,20 @@ Public Class DordeVan02Tests
     End Sub
 
     <Fact>
+    Public Sub Takes_the_file_name_from_an_open_dialog()
+        Using Banco As New Banco()
+            Banco.Archivo = Path.Combine(Banco.Carpeta, "chosen.csv")
+            File.WriteAllText(Banco.Archivo, "")
+            Using Formulario As New DordeVan02()
+                Formulario.Show()
+                CType(Banco.Campo(Formulario, "Button1"), Button).PerformClick()
+                Assert.Equal(Banco.Archivo, Banco.Campo(Formulario, "TextBox8").Text)
+            End Using
+            Assert.Equal({"OpenFileDialog"}, Banco.Dialogos)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Exports_users_into_the_controller_and_rewrites_the_file_with_cleaned_codes()
         Using Banco As New Banco()
             Preparar(Banco, "T", "1;Ana Perez;12ab;3;01/02/2024;08:30;31/12/2025;18:00;12;7", "2;Bob;q1q2;5;", "300;Carl;1234;32;")

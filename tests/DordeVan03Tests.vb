@@ -41,6 +41,22 @@ Public Class DordeVan03Tests
     End Sub
 
     <Fact>
+    Public Sub Takes_both_file_names_from_save_dialogs()
+        Using Banco As New Banco()
+            Preparar(Banco)
+            Using Formulario As New DordeVan03()
+                Formulario.Show()
+                For Each Boton_Campo In {({"Button1", "TextBox8"}), ({"Button2", "TextBox9"})}
+                    Banco.Archivo = Path.Combine(Banco.Carpeta, Boton_Campo(1) & ".csv")
+                    CType(Banco.Campo(Formulario, Boton_Campo(0)), Button).PerformClick()
+                    Assert.Equal(Banco.Archivo, Banco.Campo(Formulario, Boton_Campo(1)).Text)
+                Next
+            End Using
+            Assert.Equal({"SaveFileDialog", "SaveFileDialog"}, Banco.Dialogos)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Backs_up_users_and_events_into_two_files()
         Using Banco As New Banco()
             Preparar(Banco)
