@@ -7,31 +7,23 @@ Public Class Aes128E
     Private Shared ReadOnly Clave As Byte() = System.Text.Encoding.ASCII.GetBytes("DordeVan-AES-128")
 
     Public Function Encriptar(ByVal Datos As Byte()) As Byte()
-        Using Cifrado As Aes = Crear()
-            Dim Entrada As Byte() = Bloques(Datos)
-            Return Cifrado.CreateEncryptor().TransformFinalBlock(Entrada, 0, Entrada.Length)
-        End Using
+        Return Transformar(Datos, True)
     End Function
 
     Public Function Desencriptar(ByVal Datos As Byte()) As Byte()
-        Using Cifrado As Aes = Crear()
-            Dim Entrada As Byte() = Bloques(Datos)
-            Return Cifrado.CreateDecryptor().TransformFinalBlock(Entrada, 0, Entrada.Length)
+        Return Transformar(Datos, False)
+    End Function
+
+    ''' <summary>Encrypts or decrypts the data, zero-padded to a multiple of 16 bytes.</summary>
+    Private Shared Function Transformar(ByVal Datos As Byte(), ByVal Cifrar As Boolean) As Byte()
+        Dim Entrada As Byte() = New Byte(((Datos.Length + 15) \ 16) * 16 - 1) {}
+        Array.Copy(Datos, Entrada, Datos.Length)
+        Using Cifrado As Aes = Aes.Create()
+            Cifrado.Mode = CipherMode.ECB
+            Cifrado.Padding = PaddingMode.None
+            Cifrado.Key = Clave
+            Dim Transformacion As ICryptoTransform = If(Cifrar, Cifrado.CreateEncryptor(), Cifrado.CreateDecryptor())
+            Return Transformacion.TransformFinalBlock(Entrada, 0, Entrada.Length)
         End Using
-    End Function
-
-    Private Shared Function Crear() As Aes
-        Dim Cifrado As Aes = Aes.Create()
-        Cifrado.Mode = CipherMode.ECB
-        Cifrado.Padding = PaddingMode.None
-        Cifrado.Key = Clave
-        Return Cifrado
-    End Function
-
-    ''' <summary>The data, zero-padded to a multiple of 16 bytes.</summary>
-    Private Shared Function Bloques(ByVal Datos As Byte()) As Byte()
-        Dim Relleno As Byte() = New Byte(((Datos.Length + 15) \ 16) * 16 - 1) {}
-        Array.Copy(Datos, Relleno, Datos.Length)
-        Return Relleno
     End Function
 End Class

@@ -63,24 +63,28 @@ Module Controller
         Loop
     End Sub
 
-    ''' <summary>Answers one connection's requests, in order, until it closes.</summary>
+    ''' <summary>Answers one connection's requests, in order, until it closes or breaks.</summary>
     Private Sub Atender(ByVal Cliente As TcpClient)
         Dim Aes As New Aes128E.Aes128E()
         Using Cliente
             Dim Red As NetworkStream = Cliente.GetStream()
-            Do
-                Dim Entrada(287) As Byte
-                Dim Leidos As Integer = Leer(Red, Entrada, 0, 16)
-                If Leidos = 0 Then Exit Do
-                Dim Orden As String = Latin1.GetString(Aes.Desencriptar(Entrada.Take(Leidos).ToArray()))
-                ' A block write is 276 characters, 288 bytes once encrypted.
-                If Orden.StartsWith("@EA") AndAlso Leidos < 288 Then
-                    Leidos = Leer(Red, Entrada, Leidos, 288)
-                    Orden = Latin1.GetString(Aes.Desencriptar(Entrada.Take(Leidos).ToArray()))
-                End If
-                Dim Salida As Byte() = Aes.Encriptar(Latin1.GetBytes(Responder(Orden)))
-                Red.Write(Salida, 0, Salida.Length)
-            Loop
+            Try
+                Do
+                    Dim Entrada(287) As Byte
+                    Dim Leidos As Integer = Leer(Red, Entrada, 0, 16)
+                    If Leidos = 0 Then Exit Do
+                    Dim Orden As String = Latin1.GetString(Aes.Desencriptar(Entrada.Take(Leidos).ToArray()))
+                    ' A block write is 276 characters, 288 bytes once encrypted.
+                    If Orden.StartsWith("@EA") AndAlso Leidos < 288 Then
+                        Leidos = Leer(Red, Entrada, Leidos, 288)
+                        Orden = Latin1.GetString(Aes.Desencriptar(Entrada.Take(Leidos).ToArray()))
+                    End If
+                    Dim Salida As Byte() = Aes.Encriptar(Latin1.GetBytes(Responder(Orden)))
+                    Red.Write(Salida, 0, Salida.Length)
+                Loop
+            Catch Corte As IOException
+                ' The client went away mid-request; the next connection is answered as usual.
+            End Try
         End Using
     End Sub
 
