@@ -4,8 +4,9 @@ Imports System.Reflection
 ''' What a test of the module or the dialogs runs in: a folder of its own as the current folder
 ''' (the dialogs keep their INI files there), the controller stand-in on a free port of 127.0.0.1
 ''' with its image in that folder, and a timer that answers each message box with Yes or OK and
-''' keeps its text, and answers each file dialog with the name in Archivo and keeps its kind. The timer ticks every millisecond: under Mono, each DoEvents of the dialogs can
-''' wait for the next tick.
+''' keeps its text, and answers each file dialog with the name in Archivo and keeps its kind.
+''' The timer ticks every millisecond: under Mono, each DoEvents of the dialogs can wait for the
+''' next tick.
 ''' </summary>
 Friend Class Banco
     Implements IDisposable

@@ -150,13 +150,13 @@ int WritePrivateProfileStringA(const char *section, const char *key, const char 
         if (line[0] == '[') {
             in_section = is_section(line, section);
             found_section |= in_section;
+            if (in_section) insert_at = p;
         } else if (in_section && is_key(line, key)) {
             insert_at = line_start;
             replace_end = p;
         } else if (in_section && line[0]) {
             insert_at = p;
         }
-        if (in_section && line[0] == '[') insert_at = p;
     }
     f = fopen(path, "wb");
     free(path);
