@@ -247,7 +247,7 @@ Public Class DordeVan02
         ' deleted afterwards.
         If Dir(Usu) <> "" Then Kill(Usu)
         Rename(TextBox8.Text, Usu)
-        fichero2 = New System.IO.StreamWriter(TextBox8.Text)
+        fichero2 = New System.IO.StreamWriter(TextBox8.Text, False, System.Text.Encoding.Default)
         For direccion = 0 To UBound(Vector2)
             D = ""
             DoEvents()

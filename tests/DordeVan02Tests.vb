@@ -57,7 +57,7 @@ Public Class DordeVan02Tests
     <Fact>
     Public Sub Exports_users_into_the_controller_and_rewrites_the_file_with_cleaned_codes()
         Using Banco As New Banco()
-            Preparar(Banco, "T", "1;Ana Perez;12ab;3;01/02/2024;08:30;31/12/2025;18:00;12;7", "2;Bob;q1q2;5;", "300;Carl;1234;32;")
+            Preparar(Banco, "T", "1;Ana Pérez;12ab;3;01/02/2024;08:30;31/12/2025;18:00;12;7", "2;Bob;q1q2;5;", "300;Carl;1234;32;")
             Banco.Arrancar()
             Exportar(Banco)
             Assert.Equal({"Are you sure to do the export?", "Operation successfull"}, Banco.Mensajes)
@@ -75,12 +75,12 @@ Public Class DordeVan02Tests
             ' block 8708.
             Assert.Equal({3, 5, &HFF}, Banco.Bloque(256).Take(3).Select(Function(B) CInt(B)))
             Assert.Equal(32, Banco.Bloque(257)(43))
-            Assert.Equal("ANA PEREZ".PadRight(32) & "BOB".PadRight(32), Texto(Banco.Bloque(512).Take(64)))
+            Assert.Equal("ANA PÉREZ".PadRight(32) & "BOB".PadRight(32), Texto(Banco.Bloque(512).Take(64)))
             Assert.Equal("CARL".PadRight(32), Texto(Banco.Bloque(549).Skip(96).Take(32)))
             Assert.Equal({0, 0, &H12, &HAB, 0, 0, &HA1, &HA2, &HFF}, Banco.Bloque(8704).Take(9).Select(Function(B) CInt(B)))
             Assert.Equal({0, 0, &H12, &H34}, Banco.Bloque(8708).Skip(172).Take(4).Select(Function(B) CInt(B)))
 
-            Assert.Equal("1;Ana Perez;12AB;3;01/02/2024;08:30;31/12/2025;18:00;12;7;;;;;;" & vbCr & "2;Bob;A1A2;5;;;;;;;" & vbCr & "300;Carl;1234;32;;;;;;;" & vbCr, File.ReadAllText("users.csv", Encoding.Default))
+            Assert.Equal("1;Ana Pérez;12AB;3;01/02/2024;08:30;31/12/2025;18:00;12;7;;;;;;" & vbCr & "2;Bob;A1A2;5;;;;;;;" & vbCr & "300;Carl;1234;32;;;;;;;" & vbCr, File.ReadAllText("users.csv", Encoding.Default))
         End Using
     End Sub
 
