@@ -11,7 +11,7 @@ Module ADIPbk99
     ''' <summary>
     ''' Milliseconds since system start, used for the 5-second cache in Convertir_IP.
     ''' </summary>
-    Declare Function GetTickCount Lib "kernel32" () As Long
+    Declare Function GetTickCount Lib "kernel32" Alias "GetTickCount64" () As Long
 '-------------------------LECTURA INI----------------------------------------------------------
     Private Declare Function GetPrivateProfileString Lib "kernel32" _
           Alias "GetPrivateProfileStringA" _
@@ -287,6 +287,7 @@ Error_Handler:
             Dim RespuestaT() As Byte
             Dim RespuestaTan As String
             Dim Recepcion As String
+            Dim Leidos, Parte As Integer
 
             TX = Convertir_IP(IP)
 
@@ -314,10 +315,15 @@ Error_Handler:
             DatosT = Encoding.Default.GetBytes(Mensaje_Datos)
             NET.Write(DatosT, 0, DatosT.Length)
 
-            ' 288 bytes is eighteen 16-byte AES blocks. The whole buffer is decrypted whatever
-            ' number of bytes the single Read returned.
+            ' 288 bytes is eighteen 16-byte AES blocks. Reading goes on until the reply holds whole
+            ' blocks and no more of it has arrived, and only the bytes read are decrypted.
             ReDim RespuestaT(287)
-            NET.Read(RespuestaT, 0, 288)
+            Leidos = 0
+            Do
+                Parte = NET.Read(RespuestaT, Leidos, 288 - Leidos)
+                Leidos = Leidos + Parte
+            Loop While Parte > 0 And Leidos < 288 And (Leidos Mod 16 <> 0 Or NET.DataAvailable)
+            ReDim Preserve RespuestaT(Leidos - 1)
             RespuestaTan = System.Text.Encoding.Default.GetString(RespuestaT)
 
             RespuestaTan = Desencriptar(RespuestaTan)
@@ -355,6 +361,7 @@ Siguiente:
 ' Sw_Error_Abrir_Puerto set for the caller to check.
 Error_Handler:
             If Contador = 1 Then
+                If Not tcpClient01 Is Nothing Then tcpClient01.Close()
                 tcpClient01 = New System.Net.Sockets.TcpClient()
                 Resume Siguiente
             End If
@@ -363,6 +370,7 @@ Error_Handler:
         End Sub
         Public Anterior_Tick_Dyndns As Double
         Public Anterior_IP_Dyndns As String
+        Public Anterior_Host_Dyndns As String
 
         Function Convertir_IP(ByVal Ip As String) As String
             Dim pingSender As APing.CPing = New APing.CPing()
@@ -405,8 +413,9 @@ Error_Handler:
             Dim IP_Nuevo As String
             Dim Tick_Actual As Double
             Tick_Actual = GetTickCount()
-            ' Within 5000 ms of the last lookup, the previous result is reused without pinging.
-            If (Tick_Actual - Anterior_Tick_Dyndns) < 5000 Then
+            ' Within 5000 ms of the last lookup of the same name, its result is reused without
+            ' pinging.
+            If (Tick_Actual - Anterior_Tick_Dyndns) < 5000 And Ip = Anterior_Host_Dyndns Then
                 IP_Nuevo = Anterior_IP_Dyndns
             Else
                 Para = ""
@@ -425,10 +434,9 @@ Error_Handler:
                 ' colon-free result gives Mid a length of -1, which throws, so the handler returns
                 ' "" and the cache keeps its old values.
                 IP_Nuevo = Mid(Para, 1, InStr(1, Para, ":") - 1)
+                Anterior_Tick_Dyndns = GetTickCount()
+                Anterior_Host_Dyndns = Ip
             End If
-            ' The stamp is renewed on cache hits too, so lookups spaced under 5 seconds apart keep
-            ' returning the first result. The cache is not keyed by host name.
-            Anterior_Tick_Dyndns = GetTickCount()
             Anterior_IP_Dyndns = IP_Nuevo
             Convertir_IP = IP_Nuevo
             Exit Function
@@ -931,6 +939,7 @@ Error_Handler:
         Dim Recepcion As String
         Dim Intentos As Integer
         Dim Espera As Double
+        Dim Leidos, Parte As Integer
         ' The address is passed without Convertir_IP and the open flag is not checked, so a failed
         ' open makes GetStream throw. This function has no handler, so the error reaches
         ' Grabar_Bloque, which waits and resumes.
@@ -959,8 +968,12 @@ Error_Handler:
                 If NET.DataAvailable Then Exit Do
             Loop
 
-            ' 32 bytes is two 16-byte AES blocks.
-            NET.Read(RespuestaT, 0, 32)
+            ' 32 bytes is two 16-byte AES blocks, read until all of them have arrived.
+            Leidos = 0
+            Do
+                Parte = NET.Read(RespuestaT, Leidos, 32 - Leidos)
+                Leidos = Leidos + Parte
+            Loop While Parte > 0 And Leidos < 32
             RespuestaTan = System.Text.Encoding.Default.GetString(RespuestaT)
 
             RespuestaTan = Desencriptar(RespuestaTan)

@@ -121,6 +121,7 @@ Public Class DordeVan02
         Dim ENC As Boolean
         Dim TAG As String
 
+        On Error GoTo Salir2
         TAG = "BK-01"
 
         Deshabilitar_Botones()
@@ -446,6 +447,12 @@ Salir:
 Salir2:
         Habilitar_Botones()
         MsgBox(Err.Description & " Process: " & TAG, vbInformation, Err.Number & " " & direccion)
+        ' An error while the file is rewritten puts the original back from its "-old" copy.
+        If Dir(TextBox8.Text & "-old") <> "" And (Dir(TextBox8.Text) = "" Or Not fichero2 Is Nothing) Then
+            If Not fichero2 Is Nothing Then fichero2.Close()
+            If Dir(TextBox8.Text) <> "" Then Kill(TextBox8.Text)
+            Rename(TextBox8.Text & "-old", TextBox8.Text)
+        End If
 
     End Sub
 
@@ -612,8 +619,7 @@ Salir2:
         Dim largo As Double
         largo = 0
         ' A missing file leaves largo at 0 because the error is skipped, so it gets the same
-        ' message as an empty file. Errors raised inside Grabar_Datos_Central also resume here,
-        ' since that method sets no handler of its own.
+        ' message as an empty file.
         On Error Resume Next
         largo = FileLen(Trim(TextBox8.Text))
         If largo = 0 Then

@@ -119,7 +119,7 @@ Public Class DordeVan03
 
         ' FileLen raises an error for a missing file; with Resume Next the size stays 0, so the
         ' file counts as absent. This setting stays in force for the rest of this procedure,
-        ' including the Kill calls and the read.
+        ' including the Kill calls.
         On Error Resume Next
         Tamano = FileLen(Trim(TextBox8.Text))
 
@@ -160,6 +160,7 @@ Public Class DordeVan03
 
         Dim Valor_Desc(100) As String '  users
 
+        On Error GoTo messagebox
         ' Controls are disabled before reading because DoEvents in the loops lets the form handle
         ' input during the run.
         Deshabilitar_Botones()
@@ -641,6 +642,7 @@ messagebox:
 
         Habilitar_Botones()
         MsgBox(Err.Description & " Process: " & MensajeEr, MsgBoxStyle.Information, Err.Number & " " & z)
+        FileClose()
 
     End Sub
    

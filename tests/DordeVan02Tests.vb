@@ -116,6 +116,23 @@ Public Class DordeVan02Tests
     End Sub
 
     <Fact>
+    Public Sub Reports_an_error_in_the_export_and_gives_the_dialog_back()
+        Using Banco As New Banco()
+            Preparar(Banco, "T", "1;Ana;1234;3;")
+            Using Formulario As New DordeVan02()
+                Formulario.Show()
+                ' The size check trims the name; the read takes it as typed, and finds no file.
+                Banco.Campo(Formulario, "TextBox8").Text = "users.csv "
+                CType(Banco.Campo(Formulario, "cmdExportar"), Button).PerformClick()
+                Assert.True(Banco.Campo(Formulario, "cmdExportar").Enabled)
+                Assert.True(Formulario.ControlBox)
+            End Using
+            Assert.Equal(2, Banco.Mensajes.Count)
+            Assert.EndsWith(" Process: BK-01", Banco.Mensajes(1))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Stops_at_a_wrong_security_code_without_writing_a_block()
         Using Banco As New Banco()
             Preparar(Banco, "T", "1;Ana;1234;3;")

@@ -87,6 +87,24 @@ Public Class DordeVan03Tests
     End Sub
 
     <Fact>
+    Public Sub Reports_an_error_in_the_backup_and_gives_the_dialog_back()
+        Using Banco As New Banco()
+            Preparar(Banco)
+            Banco.Arrancar()
+            Using Formulario As New DordeVan03()
+                Formulario.Show()
+                Banco.Campo(Formulario, "TextBox8").Text = Path.Combine("missing", "users.csv")
+                Banco.Campo(Formulario, "TextBox9").Text = ""
+                CType(Banco.Campo(Formulario, "cmdConvertir"), Button).PerformClick()
+                Assert.True(Banco.Campo(Formulario, "cmdConvertir").Enabled)
+                Assert.True(Formulario.ControlBox)
+            End Using
+            Assert.Equal(2, Banco.Mensajes.Count)
+            Assert.EndsWith(" Process: BK-90", Banco.Mensajes(1))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Asks_for_an_empty_address_field_without_contacting_the_controller()
         Using Banco As New Banco()
             Preparar(Banco)

@@ -1,6 +1,6 @@
 /*
  * Stand-in for the three Windows kernel32 functions that ADIPbk99.vb declares and calls:
- * GetTickCount, GetPrivateProfileStringA and WritePrivateProfileStringA. Mono loads it as
+ * GetTickCount64, GetPrivateProfileStringA and WritePrivateProfileStringA. Mono loads it as
  * libkernel32.so from the folder of the program that loads the module.
  *
  * INI files as Windows handles them: sections and keys match case-insensitively, a missing key
@@ -18,11 +18,11 @@
 #include <strings.h>
 #include <time.h>
 
-int64_t GetTickCount(void)
+uint64_t GetTickCount64(void)
 {
     struct timespec ts;
     clock_gettime(CLOCK_MONOTONIC, &ts);
-    return (int64_t)ts.tv_sec * 1000 + ts.tv_nsec / 1000000;
+    return (uint64_t)ts.tv_sec * 1000 + ts.tv_nsec / 1000000;
 }
 
 /* Turns a Windows file name into an existing path where one matches each part without regard to
