@@ -89,24 +89,16 @@ Module ADIPbk99
         ' 15th error shows the Fase reached and leaves Bloque as last set.
         On Error GoTo Error_Handler
         Dim Contador_Errores As Integer = 0
-        Dim Codigo_Memoria As String, Mensaje_Error As String
+        Dim Mensaje_Error As String
         Dim DatosR() As Byte = Nothing
-        Dim Tx As String
         Dim Instruccion As String
         ' Fase only marks the step reached; its value appears in the final error caption.
         Dim Fase As String = "01"
         Fase = "02"
-        Dim Chksum As String
         Fase = "04"
         ' Bloque stays "ERROR" if no reply is decoded. For @E1 to @E6 it keeps the raw reply text.
         Bloque = "ERROR"
-        Codigo_Comunicacion = Codigo_Comunicacion
-        Codigo_Seguridad = Codigo_Seguridad
         Fase = "05"
-        Contador_Errores = 0
-        Tx = ""
-        Chksum = ""
-        Codigo_Memoria = Codigo_Seguridad & Codigo_Comunicacion
         Fase = "06"
         ' Block numbers are padded to five digits, e.g. 42 becomes "00042". Tipo_Lectura "S" sends
         ' @NA with no block number, and "V" sends @VR with a "/" before the number.
@@ -200,20 +192,17 @@ Error_Handler:
             ' to echo the command. After the last request fails, the caller gets a 75-space buffer
             ' starting "@E6".
             Do
-                Chars = Enc.GetBytes(Space(75))
                 Chars2 = Leer_Datos_IP(IP, Puerto, Mensaje_Datos)
 
                 ' A reply shorter than 4 bytes, or shorter than 277 bytes where byte 276 is
                 ' tested, throws here. This function has no handler, so the caller's On Error
                 ' takes it and resumes the call.
                 If Chr(Chars2(0)) = "N" And Chr(Chars2(1)) = "O" And Chr(Chars2(2)) = "I" And Chr(Chars2(3)) = "P" Then
-                    Dim Error_Utilizar_IP = False
                     Chars2 = Enc.GetBytes(Space(75))
-                    ' 64, 69 and 54 are the ASCII codes of "@", "E" and "6", so a port that could
-                    ' not be opened is reported as @E6 without retrying.
-                    Chars2(0) = 64
-                    Chars2(1) = 69
-                    Chars2(2) = 54
+                    ' A port that could not be opened is reported as @E6 without retrying.
+                    Chars2(0) = Asc("@")
+                    Chars2(1) = Asc("E")
+                    Chars2(2) = Asc("6")
                     Chars = Chars2
                     Exit Do
                 Else
@@ -261,9 +250,9 @@ Error_Handler:
                 Contador = Contador + 1
                 If Contador > 20 Then
                     Chars2 = Enc.GetBytes(Space(75))
-                    Chars2(0) = 64
-                    Chars2(1) = 69
-                    Chars2(2) = 54
+                    Chars2(0) = Asc("@")
+                    Chars2(1) = Asc("E")
+                    Chars2(2) = Asc("6")
                     Chars = Chars2
 
                     Exit Do
@@ -279,22 +268,20 @@ Error_Handler:
             ' characters.
             Dim DatosRecibidos(8200) As Byte
             On Error GoTo Error_Handler
-            Dim Dat() As Byte = Encoding.Default.GetBytes(Space(76))
 
             Dim NET As NetworkStream
-            Dim TX As String
+            Dim Direccion As String
             Dim DatosT() As Byte
             Dim RespuestaT() As Byte
-            Dim RespuestaTan As String
-            Dim Recepcion As String
+            Dim Respuesta As String
             Dim Leidos, Parte As Integer
 
-            TX = Convertir_IP(IP)
+            Direccion = Convertir_IP(IP)
 
             ' Abrir_Puerto_IP sets this when the connection cannot be opened. The "NOIP" marker
             ' returned then is turned into @E6 by Leer_Datos.
             Sw_Error_Abrir_Puerto = False
-            Call Abrir_Puerto_IP(TX, Puerto)
+            Call Abrir_Puerto_IP(Direccion, Puerto)
             If Sw_Error_Abrir_Puerto Then
                 DatosRecibidos(0) = Asc("N")
                 DatosRecibidos(1) = Asc("O")
@@ -303,10 +290,6 @@ Error_Handler:
                 Leer_Datos_IP = DatosRecibidos
                 Exit Function
             End If
-            Dim pingSender As System.Net.NetworkInformation.Ping
-            Dim Para As String
-
-        
 
             ' Ciphertext travels as one character per byte and is turned back into bytes with
             ' Encoding.Default.
@@ -324,12 +307,11 @@ Error_Handler:
                 Leidos = Leidos + Parte
             Loop While Parte > 0 And Leidos < 288 And (Leidos Mod 16 <> 0 Or NET.DataAvailable)
             ReDim Preserve RespuestaT(Leidos - 1)
-            RespuestaTan = System.Text.Encoding.Default.GetString(RespuestaT)
+            Respuesta = System.Text.Encoding.Default.GetString(RespuestaT)
 
-            RespuestaTan = Desencriptar(RespuestaTan)
+            Respuesta = Desencriptar(Respuesta)
 
-            Recepcion = RespuestaTan
-            RespuestaT = Encoding.Default.GetBytes(Recepcion)
+            RespuestaT = Encoding.Default.GetBytes(Respuesta)
 
             Leer_Datos_IP = RespuestaT
             Exit Function
@@ -450,7 +432,6 @@ Error_Handler:
         ''' </summary>
         Sub Esperar(ByVal Segundos As Long)
             Dim INICIO As DateTime
-            Dim FIN As DateTime
             If Segundos = 0 Then Exit Sub
             INICIO = Now()
             While Math.Abs(DateDiff("s", Now(), INICIO)) < Segundos
@@ -481,7 +462,6 @@ Error_Handler:
             Dim RESULTADO As Long
             RESULTADO = 0
             Dim MIPOS As Integer
-            Dim MIIPOS As Integer
             Dim TEXTOS As String
             TEXTOS = Texto
             ELemento = 0
@@ -504,7 +484,6 @@ Error_Handler:
         ''' </summary>
         Function Pasar_Ascii_a_4_Bits(ByVal Numero) As String
             Dim INUMERO As Integer
-            Dim INUMEROB As Integer
             Dim ESCALON As Integer
             Dim SNX As String
             INUMERO = Numero
@@ -530,7 +509,6 @@ Error_Handler:
         ''' </summary>
         Function Pasar_Ascii_a_8_Bits(ByVal Numero) As String
             Dim INUMERO As Integer
-            Dim INUMEROB As Integer
             Dim ESCALON As Integer
             Dim SNX As String
             INUMERO = Numero
@@ -556,7 +534,6 @@ Error_Handler:
         ''' </summary>
         Function Pasar_Ascii_a_16_Bits(ByVal Numero) As String
             Dim INUMERO As Integer
-            Dim INUMEROB As Integer
             Dim ESCALON As Long
             Dim SNX As String
             INUMERO = Numero
@@ -621,8 +598,6 @@ Error_Handler:
             Dim SNwork As String
             Dim SNX As String
             Dim SNY As String
-            Dim SNZ As String
-            Dim SNW As String
             SNread = Serie
             SNwork = ""
             Do While Len(SNread) >= 2
@@ -761,19 +736,16 @@ Error_Handler:
             Dim Numeros() As Byte = Nothing
             Dim Totales() As Byte = Nothing
             Dim Aes As New Aes128E.Aes128E
-            Dim Caracter As String
             Dim Caracteres As String
             Dim X As Double
-            Dim Linea As String = Texto
             Caracteres = ""
-            X = Len(Linea) - 1
+            X = Len(Texto) - 1
             ReDim Numeros(X)
             For I = 0 To X
-                Numeros(I) = Asc(Mid(Linea, I + 1, 1))
+                Numeros(I) = Asc(Mid(Texto, I + 1, 1))
             Next
             Totales = Aes.Encriptar(Numeros)
             For I = 0 To Totales.Count - 1
-                Caracter = Hex(Totales(I))
                 Caracteres = Caracteres & Chr(Totales(I))
             Next
             Encriptar = Caracteres
@@ -788,12 +760,11 @@ Error_Handler:
             Dim Aes As New Aes128E.Aes128E
             Dim Caracteres As String
             Dim X As Double
-            Dim Linea As String = Texto
             Caracteres = ""
-            X = Len(Linea) - 1
+            X = Len(Texto) - 1
             ReDim Numeros(X)
             For I As Integer = 0 To X
-                Numeros(I) = Asc(Mid(Linea, I + 1, 1))
+                Numeros(I) = Asc(Mid(Texto, I + 1, 1))
             Next
             Totales = Aes.Desencriptar(Numeros)
             For I = 0 To Totales.Count - 1
@@ -804,7 +775,6 @@ Error_Handler:
 
         Public Sw_Error_Abrir_Puerto As Boolean
         Public Error_Grabar_Datos As Boolean
-        Private sBuffer As String
         ''' <summary>
         ''' Every read and write shares this one connection, and replies are matched to requests
         ''' only by order, so calls must not overlap. Esperar pumps UI events during retry waits,
@@ -822,8 +792,6 @@ Error_Handler:
         Dim Bloque_Leido() As System.Byte
         Dim Bloque_Escribir_Chr As String
         Dim Bloque_Leido_Chr As String
-        Dim DatosA() As Byte = Nothing
-        Dim DatosR() As Byte = Nothing
         Dim Instruccion As String
         Dim Fase As String = "01"
         Fase = "06"
@@ -833,7 +801,7 @@ Error_Handler:
         Dim i As Integer
 
         Reintentos = 0
-Reintentar_Dyndns:
+Reintentar:
         Fase = "07"
         ' Resetting here gives each resend a fresh count of 14 error retries.
         Contador_Errores = 0
@@ -843,11 +811,9 @@ Reintentar_Dyndns:
         Instruccion = "@EA" & Codigo_Comunicacion & Codigo_Seguridad & Format(Numero_Bloque, "00000") & Bloque
         If Mid(Bloque, 1, 3) = "@VW" Then Instruccion = Mid(Bloque, 1, 3) & Codigo_Comunicacion & Codigo_Seguridad & "/" & Format(Numero_Bloque, "00000") & "/" & Mid(Bloque, 4, Len(Bloque))
         Bloque_Escribir = System.Text.Encoding.Default.GetBytes(Instruccion)
-        Bloque_Leido = System.Text.Encoding.Default.GetBytes(Space(276))
         Fase = "09"
         Fase = "10"
-        DatosA = Grabar_Datos(IP, Puerto, Instruccion)
-        Bloque_Leido = DatosA
+        Bloque_Leido = Grabar_Datos(IP, Puerto, Instruccion)
 
         Fase = "11"
         Bloque_Escribir_Chr = System.Text.Encoding.Default.GetString(Bloque_Escribir)
@@ -882,7 +848,7 @@ Reintentar_Dyndns:
             Fase = "15"
             If Reintentos < 50 Then
                 'Salto sin Error
-                GoTo Reintentar_Dyndns
+                GoTo Reintentar
             Else
                 Fase = "16"
                 ' The dump lists the sent and received characters as dot-separated hex codes, e.g.
@@ -919,12 +885,6 @@ Error_Handler:
 
 
     Function Grabar_Datos(ByVal IP As String, ByVal Puerto As Integer, ByVal Mensaje_Datos As String) As Byte()
-        Dim DATOS As String
-        Dim seguir As Boolean
-        Dim Intentos As Integer
-        Dim Dat() As Byte = Encoding.Default.GetBytes(Space(76))
-        Grabar_Datos = Dat
-
         Grabar_Datos = Grabar_Datos_IP(IP, Puerto, Mensaje_Datos)
 
     End Function
@@ -932,11 +892,9 @@ Error_Handler:
     Function Grabar_Datos_IP(ByVal IP As String, ByVal Puerto As Integer, ByVal Mensaje_Datos As String) As Byte()
         Dim Dat() As Byte = Encoding.Default.GetBytes(Space(76))
         Dim NET As NetworkStream
-        Dim TX As String
         Dim DatosT() As Byte
         Dim RespuestaT() As Byte
-        Dim RespuestaTan As String
-        Dim Recepcion As String
+        Dim Respuesta As String
         Dim Intentos As Integer
         Dim Espera As Double
         Dim Leidos, Parte As Integer
@@ -944,8 +902,6 @@ Error_Handler:
         ' open makes GetStream throw. This function has no handler, so the error reaches
         ' Grabar_Bloque, which waits and resumes.
         Call Abrir_Puerto_IP(IP, Puerto)
-        Dim pingSender As System.Net.NetworkInformation.Ping
-        Dim Para As String
 
         Mensaje_Datos = Encriptar(Mensaje_Datos)
         NET = tcpClient01.GetStream()
@@ -974,12 +930,11 @@ Error_Handler:
                 Parte = NET.Read(RespuestaT, Leidos, 32 - Leidos)
                 Leidos = Leidos + Parte
             Loop While Parte > 0 And Leidos < 32
-            RespuestaTan = System.Text.Encoding.Default.GetString(RespuestaT)
+            Respuesta = System.Text.Encoding.Default.GetString(RespuestaT)
 
-            RespuestaTan = Desencriptar(RespuestaTan)
+            Respuesta = Desencriptar(Respuesta)
 
-            Recepcion = RespuestaTan
-            RespuestaT = Encoding.Default.GetBytes(Recepcion)
+            RespuestaT = Encoding.Default.GetBytes(Respuesta)
             Dat = RespuestaT
         End If
 
