@@ -84,7 +84,7 @@ Module ADIPbk99
        
     End Function
 
-    Public Sub Leer_Bloque(ByVal IP As String, ByVal Puerto As Integer, ByVal Numero_Bloque As Double, ByVal Codigo_Comunicacion As String, ByVal Codigo_Seguridad As String, ByRef Bloque As String, ByVal Tipo_Lectura As String)
+    Public Sub Leer_Bloque(ByVal IP As String, ByVal Puerto As Integer, ByVal Numero_Bloque As Double, ByVal Codigo_Seguridad As String, ByVal Codigo_Comunicacion As String, ByRef Bloque As String, ByVal Tipo_Lectura As String)
         ' Resume re-runs the statement that failed, after a 1-second wait, up to 14 times. The
         ' 15th error shows the Fase reached and leaves Bloque as last set.
         On Error GoTo Error_Handler
@@ -102,9 +102,9 @@ Module ADIPbk99
         Fase = "06"
         ' Block numbers are padded to five digits, e.g. 42 becomes "00042". Tipo_Lectura "S" sends
         ' @NA with no block number, and "V" sends @VR with a "/" before the number.
-        Instruccion = "@IA" & Codigo_Comunicacion & Codigo_Seguridad & Format(Numero_Bloque, "00000")
-        If Tipo_Lectura = "S" Then Instruccion = "@NA" & Codigo_Comunicacion & Codigo_Seguridad
-        If Tipo_Lectura = "V" Then Instruccion = "@VR" & Codigo_Comunicacion & Codigo_Seguridad & "/" & Format(Numero_Bloque, "00000")
+        Instruccion = "@IA" & Codigo_Seguridad & Codigo_Comunicacion & Format(Numero_Bloque, "00000")
+        If Tipo_Lectura = "S" Then Instruccion = "@NA" & Codigo_Seguridad & Codigo_Comunicacion
+        If Tipo_Lectura = "V" Then Instruccion = "@VR" & Codigo_Seguridad & Codigo_Comunicacion & "/" & Format(Numero_Bloque, "00000")
 
         DatosR = Leer_Datos(IP, Puerto, Instruccion)
 
@@ -782,7 +782,7 @@ Error_Handler:
         ''' </summary>
         Public tcpClient01 As New System.Net.Sockets.TcpClient()
 
-    Public Sub Grabar_Bloque(ByVal IP As String, ByVal Puerto As Integer, ByVal Numero_Bloque As Double, ByVal Codigo_Comunicacion As String, ByVal Codigo_Seguridad As String, ByVal Bloque As String)
+    Public Sub Grabar_Bloque(ByVal IP As String, ByVal Puerto As Integer, ByVal Numero_Bloque As Double, ByVal Codigo_Seguridad As String, ByVal Codigo_Comunicacion As String, ByVal Bloque As String)
         On Error GoTo Error_Handler
         ' Error_Grabar_Datos is the only result. It is True after any failure, so callers must
         ' test it after the call.
@@ -808,8 +808,8 @@ Reintentar:
         Fase = "08"
         ' A Bloque starting with "@VW" uses that prefix as the command, with "/" separators and
         ' the rest of Bloque as data.
-        Instruccion = "@EA" & Codigo_Comunicacion & Codigo_Seguridad & Format(Numero_Bloque, "00000") & Bloque
-        If Mid(Bloque, 1, 3) = "@VW" Then Instruccion = Mid(Bloque, 1, 3) & Codigo_Comunicacion & Codigo_Seguridad & "/" & Format(Numero_Bloque, "00000") & "/" & Mid(Bloque, 4, Len(Bloque))
+        Instruccion = "@EA" & Codigo_Seguridad & Codigo_Comunicacion & Format(Numero_Bloque, "00000") & Bloque
+        If Mid(Bloque, 1, 3) = "@VW" Then Instruccion = Mid(Bloque, 1, 3) & Codigo_Seguridad & Codigo_Comunicacion & "/" & Format(Numero_Bloque, "00000") & "/" & Mid(Bloque, 4, Len(Bloque))
         Bloque_Escribir = System.Text.Encoding.Default.GetBytes(Instruccion)
         Fase = "09"
         Fase = "10"
