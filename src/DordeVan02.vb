@@ -5,7 +5,7 @@
 Public Class DordeVan02
     Dim Mensaje As String
 
-    Private Sub DordeVan01_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
+    Private Sub DordeVan02_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         GrabaINI(".\AdipBK.INI", "LOAD", "IP1", Trim(TextBox1.Text))
         GrabaINI(".\AdipBK.INI", "LOAD", "IP2", Trim(TextBox2.Text))
         GrabaINI(".\AdipBK.INI", "LOAD", "IP3", Trim(TextBox3.Text))
@@ -22,10 +22,8 @@ Public Class DordeVan02
         End If
     End Sub
 
-    Private Sub ADIPbk01_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub DordeVan02_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         On Error Resume Next
-        Ruta_App = ""
-        Ruta_App = System.Windows.Forms.Application.StartupPath
         Ruta_App = CurDir()
         ' The language defaults to French when the key is missing or blank.
         CLAVE_IDIOMA = LeeINI("AdipBK.ini", "SETUP", "LANG", "FR")
@@ -107,7 +105,7 @@ Public Class DordeVan02
         Dim Cod As String
         Dim Gru As Double
         Dim direccion As Integer
-        Dim DDDD As Double
+        Dim Usuario As Double
         Dim Cad As String
         Dim lisItem As ListViewItem
         Dim i As Integer
@@ -143,7 +141,7 @@ Public Class DordeVan02
         ENC = False
         ' Rows are split on CR only, so the LF of a CRLF file stays at the start of the next row.
         ' Every pass below stops at the first blank row or the first row without ';'.
-        Vector2 = Split(ToDo, Chr(13))
+        Vector2 = Split(ToDo, vbCr)
         For direccion = 0 To UBound(Vector2)
             If Trim(Vector2(direccion)) = "" Then Exit For
             Vector = Split(Vector2(direccion), ";")
@@ -191,7 +189,7 @@ Public Class DordeVan02
                     If CLAVE_IDIOMA = "ES" Then Mensaje = "Campo Código incorrecto.(Long <=8)"
                     If CLAVE_IDIOMA = "FR" Then Mensaje = "Champ Code incorrect.(Long <=8)"
                     If CLAVE_IDIOMA = "EN" Then Mensaje = "Field Code wrong.(Length <=8)"
-                    Cod = Cod & Chr(10) & Mensaje
+                    Cod = Cod & vbLf & Mensaje
                     If CLAVE_IDIOMA = "ES" Then Aviso = "Código"
                     If CLAVE_IDIOMA = "FR" Then Aviso = "Code"
                     If CLAVE_IDIOMA = "EN" Then Aviso = "Code"
@@ -206,7 +204,7 @@ Public Class DordeVan02
                     If CLAVE_IDIOMA = "ES" Then Mensaje = "Campo Grupo incorrecto.(>=1 y <= 32)"
                     If CLAVE_IDIOMA = "FR" Then Mensaje = "Champ Groupe incorrect.(>=1 et <= 32)"
                     If CLAVE_IDIOMA = "EN" Then Mensaje = "Field Group wrong.(>=1 and <= 32)"
-                    Cod = Cod & Chr(10) & Mensaje
+                    Cod = Cod & vbLf & Mensaje
                     If CLAVE_IDIOMA = "ES" Then Aviso = "Grupo"
                     If CLAVE_IDIOMA = "FR" Then Aviso = "Groupe"
                     If CLAVE_IDIOMA = "EN" Then Aviso = "Group"
@@ -265,7 +263,7 @@ Public Class DordeVan02
                 End If
             Next i
             ' Rows are written back ending in CR only.
-            D = D & Chr(13)
+            D = D & vbCr
             fichero2.Write(D)
         Next direccion
         fichero2.Close()
@@ -273,10 +271,10 @@ Public Class DordeVan02
         If Dir(Usu) <> "" Then Kill(Usu)
 
         Dim ip As String
-        Dim PORTM As Double
+        Dim Puerto As Double
 
         ip = Trim(TextBox1.Text) & "." & Trim(TextBox2.Text) & "." & Trim(TextBox3.Text) & "." & Trim(TextBox4.Text) ' DIRECCION IP
-        PORTM = Valor(TextBox5.Text)        ' PUERTO
+        Puerto = Valor(TextBox5.Text)
 
         Barra2.Minimum = 0
         ' One step per block read, one per block written, plus one per row.
@@ -297,7 +295,7 @@ Public Class DordeVan02
             DoEvents()
             Barra2.Value = Barra2.Value + 1 ' Valor ProgressBar
             D = ""
-            Leer_Bloque(ip, PORTM, direccion, Trim(TextBox6.Text), Trim(TextBox7.Text), D, "")
+            Leer_Bloque(ip, Puerto, direccion, Trim(TextBox6.Text), Trim(TextBox7.Text), D, "")
             ' A reply of "ERROR", or one starting with "@E", ends the run through Salir, which
             ' closes the form without a message.
             If Trim(D) = "ERROR" Or Mid(D, 1, 2) = "@E" Then
@@ -315,7 +313,7 @@ Public Class DordeVan02
             If Trim(Vector2(direccion)) = "" Then Exit For
             Vector = Split(Vector2(direccion), ";")
             If UBound(Vector) = 0 Then Exit For
-            DDDD = Valor(Vector(0))
+            Usuario = Valor(Vector(0))
             ' Names are padded or cut to exactly 32 characters.
             Usu = Mid(Trim(Vector(1) & Space(32)), 1, 32)
             Cod = UCase(Trim(Vector(2)))
@@ -336,8 +334,8 @@ Public Class DordeVan02
             ' Groups take one byte per user, 256 users per block, in blocks 256 to 509. Example:
             ' user 300 goes to block 257, position 300 mod 256 = 44; user 256 maps to position 256
             ' rather than 0.
-            Posicion = 256 + ((DDDD - 1) \ 256)      ' BLOQUE
-            DireccionNumber = DDDD Mod 256
+            Posicion = 256 + ((Usuario - 1) \ 256)      ' BLOQUE
+            DireccionNumber = Usuario Mod 256
             If DireccionNumber = 0 Then DireccionNumber = 256
 
             ' Replaces exactly one character at the 1-based position and keeps the rest of the
@@ -348,8 +346,8 @@ Public Class DordeVan02
             ' Names take 32 bytes per user, 8 users per block, in blocks 512 to 8636. Example:
             ' user 10 goes to block 513, offset (9*32+1) mod 256 = 33, covering characters 33 to
             ' 64.
-            Posicion = 512 + ((DDDD - 1) \ 8)      ' BLOQUE
-            DireccionNumber = ((((DDDD - 1) * 32) + 1) Mod 256)
+            Posicion = 512 + ((Usuario - 1) \ 8)      ' BLOQUE
+            DireccionNumber = ((((Usuario - 1) * 32) + 1) Mod 256)
             If DireccionNumber = 0 Then DireccionNumber = 256
 
             Bloque(Posicion) = Mid(Bloque(Posicion), 1, DireccionNumber - 1) & Cad & Mid(Bloque(Posicion), DireccionNumber + 32, Len(Bloque(Posicion)))
@@ -361,8 +359,8 @@ Public Class DordeVan02
 
             ' Codes take 4 bytes per user, 64 users per block, in blocks 8704 to 9719. Example:
             ' user 70 goes to block 8705, offset (69*4+1) mod 256 = 21.
-            Posicion = 8704 + ((DDDD - 1) \ 64)      ' BLOQUE
-            DireccionNumber = ((((DDDD - 1) * 4) + 1) Mod 256)
+            Posicion = 8704 + ((Usuario - 1) \ 64)      ' BLOQUE
+            DireccionNumber = ((((Usuario - 1) * 4) + 1) Mod 256)
             If DireccionNumber = 0 Then DireccionNumber = 256
 
             Bloque(Posicion) = Mid(Bloque(Posicion), 1, DireccionNumber - 1) & Cad & Mid(Bloque(Posicion), DireccionNumber + 4, Len(Bloque(Posicion)))
@@ -394,7 +392,7 @@ Public Class DordeVan02
                 AccPer = "@VW" & Vector(4) & Format(Valor(Replace(Vector(5), ":", "")), "0000") & Vector(6) & Format(Valor(Replace(Vector(7), ":", "")), "0000") & "/" & Vector(8) & "/" & Vector(9)
                 ' This call is addressed by the user number rather than a block number, and runs
                 ' before the blocks are written back.
-                Grabar_Bloque(ip, PORTM, Vector(0), Trim(TextBox6.Text), Trim(TextBox7.Text), AccPer)
+                Grabar_Bloque(ip, Puerto, Vector(0), Trim(TextBox6.Text), Trim(TextBox7.Text), AccPer)
                 If Error_Grabar_Datos = True Then
                     Mensaje = ""
                     If CLAVE_IDIOMA = "ES" Then Mensaje = "Ha surgido un problema al actualizar el dispositivo ADIP"
@@ -413,7 +411,7 @@ Public Class DordeVan02
             DoEvents()
             Barra2.Value = Barra2.Value + 1 ' Valor ProgressBar
             Cad = Bloque(direccion)
-            Grabar_Bloque(ip, PORTM, direccion, Trim(TextBox6.Text), Trim(TextBox7.Text), Cad)
+            Grabar_Bloque(ip, Puerto, direccion, Trim(TextBox6.Text), Trim(TextBox7.Text), Cad)
             If Error_Grabar_Datos = True Then
                 Mensaje = ""
                 If CLAVE_IDIOMA = "ES" Then Mensaje = "Ha surgido un problema al actualizar el dispositivo ADIP"
