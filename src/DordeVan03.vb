@@ -6,7 +6,7 @@ Public Class DordeVan03
     ''' Settings are saved on every close, including the close at the end of each run. Connection
     ''' fields go to ZalvinorBK.INI and file paths to Dordevan.INI, under the same keys Load reads.
     ''' </summary>
-    Private Sub ADIPbk02_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
+    Private Sub DordeVan03_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
 
         GrabaINI(".\ZalvinorBK.INI", "LOAD", "IP1", Trim(TextBox1.Text)) ' grabo
         GrabaINI(".\ZalvinorBK.INI", "LOAD", "IP2", Trim(TextBox2.Text)) ' grabo
@@ -20,7 +20,7 @@ Public Class DordeVan03
 
     End Sub
 
-    Private Sub ADIPbk02_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub DordeVan03_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
         Barra2.Visible = False
         Label4.Text = ""
@@ -146,16 +146,16 @@ Public Class DordeVan03
     End Sub
    
     Private Sub Leer_Datos_Central()
-        Dim Dato, DatoS1, Posicion, Posicion2, DatoBIN, Datos As String
-        Dim Valor0, Valor1 As Double
-        Dim ARCHIVO, i, z, ValorS1 As Integer
-        Dim ValorS0, ValorS2, ValorS3, ValorS4, ValorS6 As Double
-        Dim Clave(65536), Users, DB13, Nombre, Nivel, Evento As String
-        Dim UsersK(65536) As Double
-        Dim UsersF(65536), DB10F(65536), DB11F(65536), DB12F(65536), DB13F(65536), DB14F(65536), DB15F(65536) As String
-        Dim BandOcup As Boolean
-        Dim Clave1, Datoss As String
-        Dim Valor5 As Double
+        Dim Dato, DatoS1, Codigo, Hora_Evento, DatoBIN, Datos As String
+        Dim Anio, Horas As Double
+        Dim ARCHIVO, i, z, j As Integer
+        Dim Inicio, Mes, Dia, Minutos, Segundos As Double
+        Dim Nombres(65536), Usuario, Fecha_Evento, Nombre, Nivel, Evento As String
+        Dim Grupos(65536) As Double
+        Dim Codigos(65536), DB10F(65536), DB11F(65536), DB12F(65536), DB13F(65536), DB14F(65536), DB15F(65536) As String
+        Dim Vacio As Boolean
+        Dim ip, Descriptores As String
+        Dim Puerto As Double
         Dim MensajeEr As String
 
         Dim Valor_Desc(100) As String '  users
@@ -167,8 +167,8 @@ Public Class DordeVan03
 
         MensajeEr = "BK-01"
 
-        Clave1 = Trim(TextBox1.Text) & "." & Trim(TextBox2.Text) & "." & Trim(TextBox3.Text) & "." & Trim(TextBox4.Text)
-        Valor5 = Valor(TextBox5.Text)
+        ip = Trim(TextBox1.Text) & "." & Trim(TextBox2.Text) & "." & Trim(TextBox3.Text) & "." & Trim(TextBox4.Text)
+        Puerto = Valor(TextBox5.Text)
 
         MensajeEr = "BK-02"
 
@@ -199,7 +199,7 @@ Public Class DordeVan03
             Barra2.Value = Barra2.Value + 1
 
             DatoBIN = ""
-            Leer_Bloque(Clave1, Valor5, z, Trim(TextBox6.Text), Trim(TextBox7.Text), DatoBIN, "")
+            Leer_Bloque(ip, Puerto, z, Trim(TextBox6.Text), Trim(TextBox7.Text), DatoBIN, "")
 
             ' A reply of "ERROR" or one starting with "@E" abandons the run at FIN_PROCESO. Every
             ' read happens before either CSV is opened, so a failed read writes no file. Files
@@ -214,34 +214,34 @@ Public Class DordeVan03
         MensajeEr = "BK-04"
 
         For ARCHIVO = 1 To &H10000
-            ValorS0 = ARCHIVO
+            Inicio = ARCHIVO
 
-            UsersK(ARCHIVO) = Asc(Mid(DatoS1, ValorS0, 1))
+            Grupos(ARCHIVO) = Asc(Mid(DatoS1, Inicio, 1))
         Next
 
         MensajeEr = "BK-05"
 
-        ' Drops the 0x10000 one-byte values already copied into UsersK, so the names start at
+        ' Drops the 0x10000 one-byte values already copied into Grupos, so the names start at
         ' position 1.
         DatoS1 = Mid(DatoS1, &H10001, Len(DatoS1))
 
         MensajeEr = "BK-06"
 
         For ARCHIVO = 1 To &H10000
-            ValorS0 = 1 + &H20 * (ARCHIVO - 1)
+            Inicio = 1 + &H20 * (ARCHIVO - 1)
 
             ' A name made only of 0xFF characters is an unused entry and becomes empty; a name
             ' that is empty after Trim stays empty.
-            Clave(ARCHIVO) = Trim(Mid(DatoS1, ValorS0, &H20))
+            Nombres(ARCHIVO) = Trim(Mid(DatoS1, Inicio, &H20))
 
-            BandOcup = True
+            Vacio = True
 
 
-            For ValorS1 = 1 To Len(Clave(ARCHIVO))
-                If Hex(Asc(Mid(Clave(ARCHIVO), ValorS1, 1))) <> "FF" Then BandOcup = False : Exit For
-            Next ValorS1
+            For j = 1 To Len(Nombres(ARCHIVO))
+                If Hex(Asc(Mid(Nombres(ARCHIVO), j, 1))) <> "FF" Then Vacio = False : Exit For
+            Next j
 
-            If BandOcup = True Then Clave(ARCHIVO) = ""
+            If Vacio = True Then Nombres(ARCHIVO) = ""
 
         Next
 
@@ -256,10 +256,10 @@ Public Class DordeVan03
 
         For ARCHIVO = 1 To &H10000
 
-            ValorS0 = 1 + 4 * (ARCHIVO - 1)
+            Inicio = 1 + 4 * (ARCHIVO - 1)
 
-            Datos = Mid(DatoS1, ValorS0, 4)
-            UsersF(ARCHIVO) = Pasar_A_Hex(Pasar_Ascii_a_8_Bits(Asc(Mid(Datos, 1, 1)))) & Pasar_A_Hex(Pasar_Ascii_a_8_Bits(Asc(Mid(Datos, 2, 1)))) & Pasar_A_Hex(Pasar_Ascii_a_8_Bits(Asc(Mid(Datos, 3, 1)))) & Pasar_A_Hex(Pasar_Ascii_a_8_Bits(Asc(Mid(Datos, 4, 1))))
+            Datos = Mid(DatoS1, Inicio, 4)
+            Codigos(ARCHIVO) = Pasar_A_Hex(Pasar_Ascii_a_8_Bits(Asc(Mid(Datos, 1, 1)))) & Pasar_A_Hex(Pasar_Ascii_a_8_Bits(Asc(Mid(Datos, 2, 1)))) & Pasar_A_Hex(Pasar_Ascii_a_8_Bits(Asc(Mid(Datos, 3, 1)))) & Pasar_A_Hex(Pasar_Ascii_a_8_Bits(Asc(Mid(Datos, 4, 1))))
 
         Next
         MensajeEr = "BK-09"
@@ -269,7 +269,7 @@ Public Class DordeVan03
 
             ' A four-byte value of "FFFFFFFF" marks an unused slot. The same test decides which
             ' rows go into the users CSV.
-            If UsersF(ARCHIVO) <> "FFFFFFFF" Then
+            If Codigos(ARCHIVO) <> "FFFFFFFF" Then
 
                 DB10F(ARCHIVO) = ""
                 DB11F(ARCHIVO) = ""
@@ -287,7 +287,7 @@ Public Class DordeVan03
                 ' characters 1-6 and 11-16 become "aa/bb/20cc" (for example "010224" gives
                 ' "01/02/2024"). Characters 7-10 and 17-20 become "hh:mm", and 21-24 and 25-27
                 ' fill the last two columns.
-                Leer_Bloque(Clave1, Valor5, ARCHIVO, Trim(TextBox6.Text), Trim(TextBox7.Text), Dato, "V")
+                Leer_Bloque(ip, Puerto, ARCHIVO, Trim(TextBox6.Text), Trim(TextBox7.Text), Dato, "V")
 
                 If Trim(Dato) = "ERROR" Or Mid(Dato, 1, 2) = "@E" Then GoTo FIN_PROCESO
 
@@ -340,19 +340,19 @@ Public Class DordeVan03
 
             Next
 
-            Datoss = ""
+            Descriptores = ""
             Dato = ""
 
             ' After the loop above z is 101, and that is the block number sent with the "S"
             ' request.
-            Leer_Bloque(Clave1, Valor5, z, Trim(TextBox6.Text), Trim(TextBox7.Text), Dato, "S")
+            Leer_Bloque(ip, Puerto, z, Trim(TextBox6.Text), Trim(TextBox7.Text), Dato, "S")
 
             If Trim(Dato) = "ERROR" Or Mid(Dato, 1, 2) = "@E" Then GoTo FIN_PROCESO
 
             ' The descriptor text ends at the first line feed; the rest of the reply is ignored.
             For i = 1 To Len(Dato)
-                If Asc(Mid(Dato, i, 1)) = 10 Then Exit For
-                Datoss = Datoss & Mid(Dato, i, 1)
+                If Mid(Dato, i, 1) = vbLf Then Exit For
+                Descriptores = Descriptores & Mid(Dato, i, 1)
             Next
 
 
@@ -360,11 +360,11 @@ Public Class DordeVan03
 
             ' Each tab starts the next descriptor, so text before the first tab lands in index 0.
             ' More than 100 tabs would run past Valor_Desc(100).
-            For i = 1 To Len(Datoss)
-                If Asc(Mid(Datoss, i, 1)) = 9 Then
+            For i = 1 To Len(Descriptores)
+                If Mid(Descriptores, i, 1) = vbTab Then
                     z = z + 1
                 Else
-                    Valor_Desc(z) = Valor_Desc(z) & Mid(Datoss, i, 1)
+                    Valor_Desc(z) = Valor_Desc(z) & Mid(Descriptores, i, 1)
                 End If
             Next
 
@@ -372,13 +372,13 @@ Public Class DordeVan03
 
                 Valor_Desc(z) = Trim(Valor_Desc(z))
 
-                BandOcup = True
+                Vacio = True
 
-                For ValorS1 = 1 To Len(Valor_Desc(z))
-                    If Hex(Asc(Mid(Valor_Desc(z), ValorS1, 1))) <> "FF" Then BandOcup = False : Exit For
-                Next ValorS1
+                For j = 1 To Len(Valor_Desc(z))
+                    If Hex(Asc(Mid(Valor_Desc(z), j, 1))) <> "FF" Then Vacio = False : Exit For
+                Next j
 
-                If BandOcup = True Then Valor_Desc(z) = ""
+                If Vacio = True Then Valor_Desc(z) = ""
             Next
 
 
@@ -396,7 +396,7 @@ Public Class DordeVan03
                 Barra2.Value = Barra2.Value + 1
 
                 Dato = ""
-                Leer_Bloque(Clave1, Valor5, z, Trim(TextBox6.Text), Trim(TextBox7.Text), Dato, "")
+                Leer_Bloque(ip, Puerto, z, Trim(TextBox6.Text), Trim(TextBox7.Text), Dato, "")
 
                 If Trim(Dato) = "ERROR" Or Mid(Dato, 1, 2) = "@E" Then GoTo FIN_PROCESO
 
@@ -413,10 +413,10 @@ Public Class DordeVan03
             ' produces no line.
             For z = 1 To &H20000
 
-                Users = ""
+                Usuario = ""
                 Nombre = ""
-                DB13 = ""
-                Posicion2 = ""
+                Fecha_Evento = ""
+                Hora_Evento = ""
                 Nivel = ""
                 Evento = ""
 
@@ -428,11 +428,11 @@ Public Class DordeVan03
 
                     DatoS1 = Pasar_Ascii_a_8_Bits(Asc(Mid(Dato, 1, 1))) & Pasar_Ascii_a_8_Bits(Asc(Mid(Dato, 2, 1)))
 
-                    ' The first two bytes are split into fields of 7, 4 and 5 bits. They are
-                    ' printed below in reverse order as ValorS3/ValorS2/Valor0.
-                    Valor0 = Pasar_Bits_A_Numero(Mid(DatoS1, 1, 7))
-                    ValorS2 = Pasar_Bits_A_Numero(Mid(DatoS1, 8, 4))
-                    ValorS3 = Pasar_Bits_A_Numero(Mid(DatoS1, 12, 5))
+                    ' The first two bytes are split into fields of 7, 4 and 5 bits, printed below
+                    ' in reverse order as Dia/Mes/Anio.
+                    Anio = Pasar_Bits_A_Numero(Mid(DatoS1, 1, 7))
+                    Mes = Pasar_Bits_A_Numero(Mid(DatoS1, 8, 4))
+                    Dia = Pasar_Bits_A_Numero(Mid(DatoS1, 12, 5))
 
                     DatoS1 = Pasar_Ascii_a_8_Bits(Asc(Mid(Dato, 8, 1)))
 
@@ -441,16 +441,16 @@ Public Class DordeVan03
                     ' or 1 instead of byte 7.
                     If Mid(DatoS1, 5, 4) = "1111" Then
 
-                        Users = "XXXXX"
+                        Usuario = "XXXXX"
 
 
                         DatoS1 = Pasar_Ascii_a_8_Bits(Asc(Mid(Dato, 3, 1))) & Pasar_Ascii_a_8_Bits(Asc(Mid(Dato, 4, 1)))
 
 
-                        Valor1 = Pasar_Bits_A_Numero(Mid(DatoS1, 1, 5))
-                        ValorS4 = Pasar_Bits_A_Numero(Mid(DatoS1, 6, 6))
+                        Horas = Pasar_Bits_A_Numero(Mid(DatoS1, 1, 5))
+                        Minutos = Pasar_Bits_A_Numero(Mid(DatoS1, 6, 6))
 
-                        ValorS6 = 0
+                        Segundos = 0
 
                         If Valor(Mid(DatoS1, 12, 1)) = 0 Then Nivel = Valor_Desc(2)
                         If Valor(Mid(DatoS1, 12, 1)) = 1 Then Nivel = Valor_Desc(1)
@@ -460,31 +460,31 @@ Public Class DordeVan03
 
                         DatoS1 = Pasar_Ascii_a_8_Bits(Asc(Mid(Dato, 4, 1))) & Pasar_Ascii_a_8_Bits(Asc(Mid(Dato, 5, 1))) & Pasar_Ascii_a_8_Bits(Asc(Mid(Dato, 6, 1))) & Pasar_Ascii_a_8_Bits(Asc(Mid(Dato, 7, 1))) & Pasar_Ascii_a_8_Bits(Asc(Mid(Dato, 8, 1)))
 
-                        Posicion = ""
+                        Codigo = ""
 
                         ' Bytes 4 to 8 give 40 bits. The printed code takes bits 33 to 36 first
                         ' and then bits 5 to 32, so bits 1-4 and 37-40 are left out.
-                        Posicion = Pasar_A_Hex(Mid(DatoS1, 33, 4)) & Pasar_A_Hex(Mid(DatoS1, 5, 28))
+                        Codigo = Pasar_A_Hex(Mid(DatoS1, 33, 4)) & Pasar_A_Hex(Mid(DatoS1, 5, 28))
 
-                        Nombre = "UNKNOWN CODE: " & Posicion
+                        Nombre = "UNKNOWN CODE: " & Codigo
 
                     Else
 
                         DatoS1 = Pasar_Ascii_a_8_Bits(Asc(Mid(Dato, 3, 1))) & Pasar_Ascii_a_8_Bits(Asc(Mid(Dato, 4, 1)))
 
-                        Valor1 = Pasar_Bits_A_Numero(Mid(DatoS1, 1, 5))
-                        ValorS4 = Pasar_Bits_A_Numero(Mid(DatoS1, 6, 6))
+                        Horas = Pasar_Bits_A_Numero(Mid(DatoS1, 1, 5))
+                        Minutos = Pasar_Bits_A_Numero(Mid(DatoS1, 6, 6))
 
                         ' Only 5 bits are stored for the last time field, so it is doubled and can
                         ' only be an even number from 0 to 62.
-                        ValorS6 = Pasar_Bits_A_Numero(Mid(DatoS1, 12, 5)) * 2
+                        Segundos = Pasar_Bits_A_Numero(Mid(DatoS1, 12, 5)) * 2
 
                         ' Bytes 5-6 form a 16-bit user number, at most 65535, which stays inside
-                        ' Clave. Number 0 always gives an empty name because Clave(0) is never
+                        ' Nombres. Number 0 always gives an empty name because Nombres(0) is never
                         ' filled.
-                        Users = Valor(Pasar_Bits_A_Numero(Pasar_Ascii_a_8_Bits(Asc(Mid(Dato, 5, 1))) & Pasar_Ascii_a_8_Bits(Asc(Mid(Dato, 6, 1)))))
+                        Usuario = Valor(Pasar_Bits_A_Numero(Pasar_Ascii_a_8_Bits(Asc(Mid(Dato, 5, 1))) & Pasar_Ascii_a_8_Bits(Asc(Mid(Dato, 6, 1)))))
 
-                        Nombre = Clave(Users)
+                        Nombre = Nombres(Usuario)
 
                         ' Byte 7 selects the descriptor; values above 100 fall outside Valor_Desc.
                         Nivel = Valor_Desc(Pasar_Bits_A_Numero(Pasar_Ascii_a_8_Bits(Asc(Mid(Dato, 7, 1)))))
@@ -516,40 +516,40 @@ Public Class DordeVan03
                         If Hex(Asc(Mid(Dato, 8, 1))) = "14" Then Evento = "RCD"
                     End If
 
-                    DB13 = Format(ValorS3, "00") & "/" & _
-                            Format(ValorS2, "00") & "/" & _
-                            Format(Valor0, "00")
+                    Fecha_Evento = Format(Dia, "00") & "/" & _
+                            Format(Mes, "00") & "/" & _
+                            Format(Anio, "00")
 
 
-                    Posicion2 = Format(Valor1, "00") & ":" & _
-                                Format(ValorS4, "00") & ":" & _
-                                Format(ValorS6, "00")
+                    Hora_Evento = Format(Horas, "00") & ":" & _
+                                Format(Minutos, "00") & ":" & _
+                                Format(Segundos, "00")
 
                     ' Event rows are six quoted fields separated by semicolons; field contents are
                     ' written as they are.
-                    Print(ARCHIVO, Chr(34))
-                    Print(ARCHIVO, Users)
-                    Print(ARCHIVO, Chr(34))
+                    Print(ARCHIVO, ControlChars.Quote)
+                    Print(ARCHIVO, Usuario)
+                    Print(ARCHIVO, ControlChars.Quote)
                     Print(ARCHIVO, ";")
-                    Print(ARCHIVO, Chr(34))
+                    Print(ARCHIVO, ControlChars.Quote)
                     Print(ARCHIVO, Nombre)
-                    Print(ARCHIVO, Chr(34))
+                    Print(ARCHIVO, ControlChars.Quote)
                     Print(ARCHIVO, ";")
-                    Print(ARCHIVO, Chr(34))
-                    Print(ARCHIVO, DB13)
-                    Print(ARCHIVO, Chr(34))
+                    Print(ARCHIVO, ControlChars.Quote)
+                    Print(ARCHIVO, Fecha_Evento)
+                    Print(ARCHIVO, ControlChars.Quote)
                     Print(ARCHIVO, ";")
-                    Print(ARCHIVO, Chr(34))
-                    Print(ARCHIVO, Posicion2)
-                    Print(ARCHIVO, Chr(34))
+                    Print(ARCHIVO, ControlChars.Quote)
+                    Print(ARCHIVO, Hora_Evento)
+                    Print(ARCHIVO, ControlChars.Quote)
                     Print(ARCHIVO, ";")
-                    Print(ARCHIVO, Chr(34))
+                    Print(ARCHIVO, ControlChars.Quote)
                     Print(ARCHIVO, Nivel)
-                    Print(ARCHIVO, Chr(34))
+                    Print(ARCHIVO, ControlChars.Quote)
                     Print(ARCHIVO, ";")
-                    Print(ARCHIVO, Chr(34))
+                    Print(ARCHIVO, ControlChars.Quote)
                     Print(ARCHIVO, Evento)
-                    PrintLine(ARCHIVO, Chr(34))
+                    PrintLine(ARCHIVO, ControlChars.Quote)
 
 
                 End If
@@ -573,18 +573,18 @@ Public Class DordeVan03
 
             For z = 1 To 65000
 
-                If UsersF(z) <> "FFFFFFFF" Then
+                If Codigos(z) <> "FFFFFFFF" Then
 
                     ' Users rows are unquoted: slot, name, four-byte value, one-byte value, then
                     ' the six detail columns.
                     Print(ARCHIVO, Trim(CStr(z)))
 
                     Print(ARCHIVO, ";")
-                    Print(ARCHIVO, Trim(Clave(z)))
+                    Print(ARCHIVO, Trim(Nombres(z)))
                     Print(ARCHIVO, ";")
-                    Print(ARCHIVO, Trim(UsersF(z)))
+                    Print(ARCHIVO, Trim(Codigos(z)))
                     Print(ARCHIVO, ";")
-                    Print(ARCHIVO, Trim(CStr(UsersK(z))))
+                    Print(ARCHIVO, Trim(CStr(Grupos(z))))
                     Print(ARCHIVO, ";")
                     Print(ARCHIVO, Trim(DB10F(z)))
                     Print(ARCHIVO, ";")
